@@ -168,7 +168,7 @@ Public NotInheritable Class BackgroundRemover
         ' The radius is half a percent of the shorter side, clamped to 2..6: 800 pixels gives 4,
         ' and 200 gives 2. Dilating then eroding with a (2r+1)-wide window bridges gaps up to 2r
         ' pixels.
-        Dim radius = Math.Clamp(CInt(Math.Min(width, height) * 0.005), 2, 6)
+        Dim radius = Clamp(CInt(Math.Min(width, height) * 0.005), 2, 6)
         Dim closed = Morph(original, width, height, radius, True, True)
         closed = Morph(closed, width, height, radius, True, False)
         closed = Morph(closed, width, height, radius, False, True)
@@ -197,7 +197,7 @@ Public NotInheritable Class BackgroundRemover
         Dim queue(mask.Length - 1) As Integer
         ' The threshold is 2.5 percent of the shorter side, clamped to 8..32: 800 pixels gives 20,
         ' and 2000 gives 32.
-        Dim minSize = Math.Clamp(CInt(Math.Min(width, height) * 0.025), 8, 32)
+        Dim minSize = Clamp(CInt(Math.Min(width, height) * 0.025), 8, 32)
         For start = 0 To remaining.Length - 1
             If Not remaining(start) Then
                 Continue For
@@ -265,7 +265,7 @@ Public NotInheritable Class BackgroundRemover
                     Dim nextY = If(horizontal, y, y + offset)
                     ' Positions past the border read the nearest edge pixel, so erosion does not
                     ' strip foreground that touches the image edge.
-                    If input(Math.Clamp(nextY, 0, height - 1) * width + Math.Clamp(nextX, 0, width - 1)) = dilate Then
+                    If input(Clamp(nextY, 0, height - 1) * width + Clamp(nextX, 0, width - 1)) = dilate Then
                         value = dilate
                         Exit For
                     End If
@@ -318,7 +318,7 @@ Public NotInheritable Class BackgroundRemover
                 ' Own difference 60 against a neighbourhood maximum of 200 gives coverage 0.3, so
                 ' alpha becomes 255 * 0.3, rounded to 76. At 0.98 or more, the pixel is left
                 ' alone.
-                Dim coverage = Math.Clamp(CDbl(Difference(source, index, background)) / CDbl(maxDifference), 0.15, 1.0)
+                Dim coverage = Clamp(CDbl(Difference(source, index, background)) / CDbl(maxDifference), 0.15, 1.0)
                 If coverage >= 0.98 Then
                     Continue For
                 End If
@@ -336,7 +336,7 @@ Public NotInheritable Class BackgroundRemover
                     ' Solves observed = c * fg + (1 - c) * bg for fg. Observed 200 on a key of 255
                     ' at coverage 0.5 gives (200 - 127.5) / 0.5 = 145. The 0.15 floor bounds the
                     ' division, and results are clamped to 0..255.
-                    pixels(index + channel) = CByte(Math.Clamp(CInt((source(index + channel) - (1.0 - coverage) * backgroundValue) / coverage), 0, 255))
+                    pixels(index + channel) = CByte(Clamp(CInt((source(index + channel) - (1.0 - coverage) * backgroundValue) / coverage), 0, 255))
                 Next
             Next
         Next

@@ -136,7 +136,7 @@ Friend Class CropView
         MyBase.OnPaint(e)
         ' Checker squares are 10 px scaled, with a minimum of 8. The tile holds 2×2 squares, so at
         ' 144 DPI it is 30 px.
-        Dim square As Integer = Math.Max(8, CInt(10 * DeviceDpi / 96.0F))
+        Dim square As Integer = Math.Max(8, CInt(10 * Me.ScreenDpi() / 96.0F))
 
         Using tile As New Bitmap(square * 2, square * 2)
             Using tileGraphics = Graphics.FromImage(tile)

@@ -220,7 +220,7 @@ Friend Class GridSheetPreview
         e.Graphics.DrawImage(source, x, y, CSng(source.Width * factor), CSng(source.Height * factor))
 
         ' Line width follows DPI, with a minimum of 1. At 144 DPI it is 1.5.
-        Using pen As New Pen(ThemeColors.Accent, Math.Max(1.0F, DeviceDpi / 96.0F))
+        Using pen As New Pen(ThemeColors.Accent, Math.Max(1.0F, Me.ScreenDpi() / 96.0F))
             For Each box As Rectangle In boxes
                 ' Cells are in source pixels, so they take the same factor and offset as the
                 ' image.

@@ -101,7 +101,7 @@ Public NotInheritable Class LabelNaming
             For Each arg In {"-NoProfile", "-NonInteractive", "-ExecutionPolicy", "Bypass", "-File",
                             Path.Combine(AppContext.BaseDirectory, "Tools", "ReadLabels.ps1"),
                             "-ImagePath", imagePath}
-                psi.ArgumentList.Add(arg)
+                psi.AddArgument(arg)
             Next
             psi.StandardOutputEncoding = Encoding.UTF8
             psi.StandardErrorEncoding = Encoding.UTF8

@@ -648,7 +648,7 @@ Public Class MainForm
             If optionsForm.ShowDialog(Me) <> DialogResult.OK Then Return
             options = optionsForm.Options
         End Using
-        Using folder As New FolderBrowserDialog() With {.Description = "Choose a folder for the exported icons", .UseDescriptionForTitle = True}
+        Using folder As New FolderBrowserDialog() With {.Description = "Choose a folder for the exported icons"}
             If folder.ShowDialog(Me) <> DialogResult.OK Then Return
             Dim overwriteExports = False
             ' All target paths are computed first, so one prompt covers every name clash. The
@@ -914,9 +914,8 @@ Public Class MainForm
                     ElseIf MessageBox.Show(Me, "Icon Extractor " & update.Version & " is available." & vbCrLf &
                                                 "Open its download link in your browser?", "Update available",
                                                 MessageBoxButtons.YesNo, MessageBoxIcon.Information) = DialogResult.Yes Then
-                        ' The shell opens the link in the default handler, and only after the
-                        ' user answers Yes.
-                        Process.Start(New ProcessStartInfo(update.DownloadUrl) With {.UseShellExecute = True})
+                        ' The link opens in the default browser only after the user answers Yes.
+                        OpenInBrowser(update.DownloadUrl)
                     End If
                 End Using
             End Using

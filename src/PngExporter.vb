@@ -20,17 +20,22 @@ Public NotInheritable Class PngExporter
     ' never replaces the target and is removed in every path, so a failed save cannot corrupt or
     ' replace an existing file.
     Public Shared Sub SavePng(image As Bitmap, path As String, overwrite As Boolean)
+        SaveFile(path, overwrite, Sub(output) image.Save(output, ImageFormat.Png))
+    End Sub
+
+    ' Writes any file the same transactional way; write fills the temp file's stream.
+    Friend Shared Sub SaveFile(path As String, overwrite As Boolean, write As Action(Of Stream))
         Dim target As String = IO.Path.GetFullPath(path)
         ' A sibling temp name keeps the final move on the same volume, and the GUID avoids
         ' clashing with existing files.
         Dim tmp As String = target & "." & Guid.NewGuid().ToString("N") & ".tmp"
         Try
             Using output As New FileStream(tmp, FileMode.CreateNew, FileAccess.Write, FileShare.None)
-                image.Save(output, ImageFormat.Png)
+                write(output)
             End Using
             ' With overwrite False this throws if the target appeared meanwhile, leaving that file
             ' untouched.
-            File.Move(tmp, target, overwrite)
+            MoveFile(tmp, target, overwrite)
         Finally
             ' After a successful move the temp name no longer exists, so only a leftover from a
             ' failure is deleted.
@@ -46,6 +51,37 @@ Public NotInheritable Class PngExporter
                                      folder As String, overwrite As Boolean,
                                      Optional protectedPaths As IEnumerable(Of String) = Nothing) As ExportResult
         Dim root As String = Path.GetFullPath(folder)
+        Dim list = CheckBatch(image, selections, root, protectedPaths, Function(sel) {Path.Combine(root, IconNames.PngFileName(sel.Name))})
+
+        ' Reached only after every selection passed, so a rejected batch writes no file.
+        Dim result As New ExportResult()
+        For Each sel In list
+            Dim target As String = Path.Combine(root, IconNames.PngFileName(sel.Name))
+            If Not overwrite AndAlso File.Exists(target) Then
+                result.Skipped += 1
+                Continue For
+            End If
+            Try
+                Using piece As Bitmap = Crop(image, sel.Bounds)
+                    SavePng(piece, target, overwrite)
+                End Using
+                result.Written += 1
+            Catch ex As IOException
+                result.Errors.Add(sel.Name & ": " & ex.Message)
+            Catch ex As UnauthorizedAccessException
+                result.Errors.Add(sel.Name & ": " & ex.Message)
+            Catch ex As System.Runtime.InteropServices.ExternalException
+                result.Errors.Add(sel.Name & ": " & ex.Message)
+            End Try
+        Next
+        Return result
+    End Function
+
+    ' The preflight of a batch export, before anything is written: targets gives every path that
+    ' one selection would write.
+    Friend Shared Function CheckBatch(image As Bitmap, selections As IEnumerable(Of IconSelection), root As String,
+                                      protectedPaths As IEnumerable(Of String),
+                                      targets As Func(Of IconSelection, IEnumerable(Of String))) As List(Of IconSelection)
         If Not Directory.Exists(root) Then Throw New DirectoryNotFoundException(root)
 
         Dim list = selections.ToList()
@@ -70,32 +106,10 @@ Public NotInheritable Class PngExporter
             If sel.Bounds.Width < 1 OrElse sel.Bounds.Height < 1 OrElse Not New Rectangle(0, 0, image.Width, image.Height).Contains(sel.Bounds) Then
                 Throw New ArgumentException("A selection is outside the source image.")
             End If
-            If namespaceProtected.Contains(Path.Combine(root, IconNames.PngFileName(sel.Name))) Then
+            If targets(sel).Any(AddressOf namespaceProtected.Contains) Then
                 Throw New ArgumentException("An export filename matches the source image or project. Rename that selection first.")
             End If
         Next
-
-        ' Reached only after every selection passed, so a rejected batch writes no file.
-        Dim result As New ExportResult()
-        For Each sel In list
-            Dim target As String = Path.Combine(root, IconNames.PngFileName(sel.Name))
-            If Not overwrite AndAlso File.Exists(target) Then
-                result.Skipped += 1
-                Continue For
-            End If
-            Try
-                Using piece As Bitmap = Crop(image, sel.Bounds)
-                    SavePng(piece, target, overwrite)
-                End Using
-                result.Written += 1
-            Catch ex As IOException
-                result.Errors.Add(sel.Name & ": " & ex.Message)
-            Catch ex As UnauthorizedAccessException
-                result.Errors.Add(sel.Name & ": " & ex.Message)
-            Catch ex As System.Runtime.InteropServices.ExternalException
-                result.Errors.Add(sel.Name & ": " & ex.Message)
-            End Try
-        Next
-        Return result
+        Return list
     End Function
 End Class

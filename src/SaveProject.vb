@@ -71,7 +71,7 @@ Public NotInheritable Class ExtractorProject
             ' The archive is complete only once both Using blocks close. Only then is the
             ' destination replaced, so a failed save never leaves a partial project at the target
             ' path.
-            IO.File.Move(temp, destination, True)
+            MoveFile(temp, destination, True)
         Finally
             ' After a successful move the temp file is gone, so this only removes leftovers from a
             ' failure.

@@ -531,8 +531,8 @@ Public Class SheetCanvas
 #Region "Mouse drawing and resizing"
     Private Function PixelAt(location As Point) As Point
         Return New Point(
-            Math.Clamp(CInt(Math.Floor((location.X - offset.X) / viewScale)), 0, sheet.Width),
-            Math.Clamp(CInt(Math.Floor((location.Y - offset.Y) / viewScale)), 0, sheet.Height))
+            Clamp(CInt(Math.Floor((location.X - offset.X) / viewScale)), 0, sheet.Width),
+            Clamp(CInt(Math.Floor((location.Y - offset.Y) / viewScale)), 0, sheet.Height))
     End Function
 
     Private Function ScreenBox(bounds As Rectangle) As RectangleF
@@ -555,7 +555,7 @@ Public Class SheetCanvas
         Dim [handles] = Corners(active.Bounds)
         ' The handle hit radius is 6 px at 96 DPI and scales with DPI. On tiny boxes the corners
         ' are tested in order, so the lower index wins.
-        Dim radius = 6 * DeviceDpi / 96.0F
+        Dim radius = 6 * Me.ScreenDpi() / 96.0F
         For index = 0 To 3
             If Math.Abs(location.X - [handles](index).X) <= radius AndAlso
                     Math.Abs(location.Y - [handles](index).Y) <= radius Then Return index
@@ -634,8 +634,8 @@ Public Class SheetCanvas
                 ' The box moves by the total offset from the drag start, not step by step, so it
                 ' does not drift. It is kept inside the sheet.
                 active.Bounds = New Rectangle(
-                    Math.Clamp(originalBounds.X + current.X - startPixel.X, 0, sheet.Width - originalBounds.Width),
-                    Math.Clamp(originalBounds.Y + current.Y - startPixel.Y, 0, sheet.Height - originalBounds.Height),
+                    Clamp(originalBounds.X + current.X - startPixel.X, 0, sheet.Width - originalBounds.Width),
+                    Clamp(originalBounds.Y + current.Y - startPixel.Y, 0, sheet.Height - originalBounds.Height),
                     originalBounds.Width,
                     originalBounds.Height)
             Case DragMode.Resize
@@ -755,7 +755,7 @@ Public Class SheetCanvas
         If sheet Is Nothing OrElse mode <> DragMode.None Then Return
 
         ' One 120-unit notch zooms by 1.2x, between 1% and 3200%.
-        Dim factor = CSng(Math.Clamp(viewScale * Math.Pow(1.2, e.Delta / 120.0), 0.01, 32.0))
+        Dim factor = CSng(Clamp(viewScale * Math.Pow(1.2, e.Delta / 120.0), 0.01, 32.0))
         ' The sheet pixel under the cursor stays in place. At scale 1 and offset 0, cursor X 100
         ' zooms to 1.2 with offset -20, and -20 + 100 * 1.2 = 100.
         offset = New PointF(
@@ -778,7 +778,7 @@ Public Class SheetCanvas
         Dim imageArea = New RectangleF(offset.X, offset.Y,
                                        sheet.Width * viewScale,
                                        sheet.Height * viewScale)
-        Dim checkSize = Math.Max(8, CInt(10 * DeviceDpi / 96.0F))
+        Dim checkSize = Math.Max(8, CInt(10 * Me.ScreenDpi() / 96.0F))
         Using checker As New Bitmap(checkSize * 2, checkSize * 2)
             Using painter = Graphics.FromImage(checker),
                   brush As New SolidBrush(Color.FromArgb(231, 234, 237))
@@ -807,8 +807,8 @@ Public Class SheetCanvas
         If mode = DragMode.Draw Then DrawSelection(e.Graphics, draft, True)
 
         If active IsNot Nothing Then
-            Dim handleSize = 7 * DeviceDpi / 96.0F
-            For Each handle In Corners(active.Bounds)
+            Dim handleSize = 7 * Me.ScreenDpi() / 96.0F
+            For Each handle As PointF In Corners(active.Bounds)
                 Using brush As New SolidBrush(ThemeColors.Accent)
                     e.Graphics.FillRectangle(brush,
                         handle.X - handleSize / 2,
@@ -824,7 +824,7 @@ Public Class SheetCanvas
         Dim box = ScreenBox(bounds)
         Using fill As New SolidBrush(Color.FromArgb(If(isActive, 40, 12), ThemeColors.Accent)),
               edge As New Pen(If(isActive, ThemeColors.Accent, ThemeColors.TextSecondary),
-                              (If(isActive, 2, 1) * DeviceDpi / 96.0F))
+                              (If(isActive, 2, 1) * Me.ScreenDpi() / 96.0F))
             graphics.FillRectangle(fill, box)
             graphics.DrawRectangle(edge, box.X, box.Y, box.Width, box.Height)
         End Using

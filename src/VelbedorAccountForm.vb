@@ -39,9 +39,7 @@ Public Class VelbedorAccountForm
         supporterLink.VisitedLinkColor = ThemeColors.Accent
         AddHandler supporterLink.LinkClicked, Sub()
                                                   Try
-                                                      ' UseShellExecute must be True for .NET to open a
-                                                      ' URL in the default browser.
-                                                      Process.Start(New ProcessStartInfo("https://www.vendor.example/products/icon-extractor/contribute/") With {.UseShellExecute = True})
+                                                      OpenInBrowser("https://www.vendor.example/products/icon-extractor/contribute/")
                                                   Catch ex As Exception When TypeOf ex Is ComponentModel.Win32Exception OrElse TypeOf ex Is InvalidOperationException
                                                       MessageBox.Show(Me, "The checkout page could not be opened. Visit vendor.example to support Icon Extractor.", "Open checkout")
                                                   End Try

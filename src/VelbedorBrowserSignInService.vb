@@ -11,17 +11,25 @@ Public NotInheritable Class VelbedorBrowserSignInService
     Private Sub New()
     End Sub
 
-    Private Const Website As String = "https://mohavetechnologies.example"
+    ''' <summary>
+    ''' The vendor's website. The TALLEVIK_WEBSITE environment variable points it elsewhere, such
+    ''' as a stand-in on this machine.
+    ''' </summary>
+    Friend Shared ReadOnly Property Website As String
+        Get
+            Return If(Environment.GetEnvironmentVariable("TALLEVIK_WEBSITE"), "https://mohavetechnologies.example").TrimEnd("/"c)
+        End Get
+    End Property
     Private Const ClientId As String = "tallevik"
     Public Shared Async Function SignInAsync(cancellationToken As Threading.CancellationToken) As Task(Of VelbedorAccountSession)
         ' `state` is sent as the code_verifier in ExchangeCodeAsync, and `challenge` is its S256
         ' hash, so the two must come from the same string. 32 random bytes give a 43-character
         ' Base64Url value.
-        Dim state = Base64Url(RandomNumberGenerator.GetBytes(32))
-        Dim challenge = Base64Url(SHA256.HashData(Encoding.ASCII.GetBytes(state)))
+        Dim state = Base64Url(RandomBytes(32))
+        Dim challenge = Base64Url(SHA256.Create().ComputeHash(Encoding.ASCII.GetBytes(state)))
         ' `authState` is separate from the verifier, so the value that travels in the browser URL
         ' never reveals the verifier.
-        Dim authState = Base64Url(RandomNumberGenerator.GetBytes(32))
+        Dim authState = Base64Url(RandomBytes(32))
         ' Port 0 lets the OS pick a free loopback port. The real port is only known after Start,
         ' so the redirect URI is built after it.
         Dim listener As New TcpListener(Net.IPAddress.Loopback, 0)
@@ -34,7 +42,7 @@ Public NotInheritable Class VelbedorBrowserSignInService
                 Dim port = DirectCast(listener.LocalEndpoint, Net.IPEndPoint).Port
                 Dim redirectUri = $"http://127.0.0.1:{port}/velbedor/callback"
                 Dim url = $"{Website}/account/connect/?client_id={ClientId}&response_type=code&redirect_uri={Uri.EscapeDataString(redirectUri)}&state={Uri.EscapeDataString(authState)}&code_challenge={Uri.EscapeDataString(challenge)}&code_challenge_method=S256"
-                Process.Start(New ProcessStartInfo(url) With {.UseShellExecute = True})
+                OpenInBrowser(url)
                 Dim code = Await WaitForCodeAsync(listener, port, authState, timeout.Token)
                 ' Stopping here means no further callbacks are accepted during the exchange. The
                 ' Finally block also stops the listener on failure and cancellation.
@@ -221,7 +229,7 @@ Public NotInheritable Class VelbedorBrowserSignInService
                 {"redirect_uri", redirectUri}
             }
             Using formContent As New FormUrlEncodedContent(form)
-                Using request As New HttpRequestMessage(HttpMethod.Post, "https://mohavetechnologies.example/api/desktop/token/") With {.Content = formContent}
+                Using request As New HttpRequestMessage(HttpMethod.Post, Website & "/api/desktop/token/") With {.Content = formContent}
                     ' ResponseHeadersRead leaves the body unbuffered, so ReadLimitedResponseAsync
                     ' can enforce its size cap.
                     Using response = Await client.SendAsync(request, HttpCompletionOption.ResponseHeadersRead, cancellationToken)

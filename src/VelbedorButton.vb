@@ -63,7 +63,7 @@ Public Class VelbedorButton
         End If
 
         e.Graphics.SmoothingMode = SmoothingMode.AntiAlias
-        Dim dpiScale As Single = DeviceDpi / 96.0F
+        Dim dpiScale As Single = Me.ScreenDpi() / 96.0F
         Dim fillColor As Color = BackColor
         Dim outlineColor As Color = BorderColor
         Dim textColor As Color = ForeColor

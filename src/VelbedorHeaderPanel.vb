@@ -40,7 +40,7 @@ Public Class VelbedorHeaderPanel
     ' a zero width below.
     If ClientSize.Width < 1 OrElse ClientSize.Height < 1 Then Return
 
-    Dim dpiScale As Single = DeviceDpi / 96.0F
+    Dim dpiScale As Single = Me.ScreenDpi() / 96.0F
     Using gradient As New LinearGradientBrush(ClientRectangle, Color.Black, Color.Black, LinearGradientMode.Horizontal)
       ' These colours and positions must stay identical to the arrays in GradientColor, or the
       ' faded artwork edges show a seam. The two Black colours in the constructor are overridden
@@ -131,7 +131,7 @@ Public Class VelbedorHeaderPanel
       Color.FromArgb(7, 24, 40)
     }
     Dim stops As Single() = {0.0F, 0.42F, 0.72F, 1.0F}
-    position = Math.Clamp(position, 0.0F, 1.0F)
+    position = Clamp(position, 0.0F, 1.0F)
 
     For index As Integer = 0 To stops.Length - 2
       If position <= stops(index + 1) Then
@@ -150,7 +150,7 @@ Public Class VelbedorHeaderPanel
 
   Protected Overrides Sub OnPaint(e As PaintEventArgs)
     MyBase.OnPaint(e)
-    Dim dpiScale As Single = DeviceDpi / 96.0F
+    Dim dpiScale As Single = Me.ScreenDpi() / 96.0F
 
     ' The logo is 64 px (scaled), but shrinks to keep 10 px (scaled) above and below. For an 80 px
     ' tall panel at 96 DPI it is 60 px.
