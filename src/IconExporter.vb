@@ -12,7 +12,7 @@ Public NotInheritable Class IconExporter
     End Sub
 
     ''' <summary>The sizes that one ICO file holds.</summary>
-    Public Shared ReadOnly IcoSizes As Integer() = {16, 24, 32, 48, 64, 128, 256}
+    Private Shared ReadOnly IcoSizes As Integer() = {16, 24, 32, 48, 64, 128, 256}
 
     ''' <summary>Every path that ExportAll writes for these options, selection by selection.</summary>
     Public Shared Function Targets(selections As IEnumerable(Of IconSelection), folder As String, options As IconExportOptions) As List(Of String)

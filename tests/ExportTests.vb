@@ -77,13 +77,14 @@ Public Class ExportTests
 
         Dim ico = File.ReadAllBytes(Path.Combine(folder, "wide.ico"))
         Assert.Equal({0, 0, 1, 0, 7, 0}, ico.Take(6).Select(Function(b) CInt(b)))
+        Dim icoSizes = {16, 24, 32, 48, 64, 128, 256}
         For index = 0 To 6
             Dim entry = 6 + index * 16
             Dim side = If(ico(entry) = 0, 256, CInt(ico(entry)))
             Dim length = BitConverter.ToInt32(ico, entry + 8)
             Dim offset = BitConverter.ToInt32(ico, entry + 12)
             Using stream As New MemoryStream(ico, offset, length), image As New Bitmap(stream)
-                Assert.Equal(IconExporter.IcoSizes(index), side)
+                Assert.Equal(icoSizes(index), side)
                 Assert.Equal(New Size(side, side), image.Size)
             End Using
         Next
