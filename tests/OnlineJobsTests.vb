@@ -67,13 +67,19 @@ Public Class AccountTests
         Assert.False(service.GetStatus().IsConnected)
     End Function
 
+    Private Shared Function Base64Url(bytes As Byte()) As String
+        Return Convert.ToBase64String(bytes).TrimEnd("="c).Replace("+"c, "-"c).Replace("/"c, "_"c)
+    End Function
+
+    ''' <summary>The entitlement's header passes, so its signature is checked against the key, and fails.</summary>
     <Fact>
     Public Sub AClockSetBackKeepsTheLatestTimeAndAnUnverifiedEntitlementGivesFreeAccess()
         Dim file = SessionFile()
         Dim later = DateTimeOffset.UtcNow.AddDays(3)
         Dim session As New VelbedorAccountSession With {
             .AccessToken = New String("a"c, 64), .AccountId = Guid.NewGuid().ToString("D"), .ConnectionId = New String("b"c, 32),
-            .DisplayName = "Saved", .LastSeenUtc = later, .Entitlement = "e30.e30.c2ln"}
+            .DisplayName = "Saved", .LastSeenUtc = later,
+            .Entitlement = Base64Url(Text.Encoding.ASCII.GetBytes("{""alg"":""RS256"",""typ"":""JWT"",""kid"":""tallevik-20261024-v1""}")) & ".e30." & Base64Url(New Byte(383) {})}
         System.IO.File.WriteAllBytes(file, ProtectedData.Protect(JsonSerializer.SerializeToUtf8Bytes(session), Nothing, DataProtectionScope.CurrentUser))
 
         Dim service As New VelbedorAccountService(file)
