@@ -1,3 +1,4 @@
+' Stand-in for the user's web browser (see stubs/README.md).
 Imports System.Net.Http
 
 ''' <summary>

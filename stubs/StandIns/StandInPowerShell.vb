@@ -1,3 +1,4 @@
+' Stand-in for Windows PowerShell with Windows OCR (see stubs/README.md).
 Imports System.IO
 Imports System.Text
 Imports System.Text.Json

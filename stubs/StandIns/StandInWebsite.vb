@@ -1,3 +1,4 @@
+' Stand-in for the vendor's website (see stubs/README.md).
 Imports System.Collections.Concurrent
 Imports System.IO
 Imports System.Net
