@@ -50,7 +50,7 @@ Public NotInheritable Class IconExporter
         For Each selection In list
             Using piece = Prepare(image, selection.Bounds, options.Trim)
                 If options.OriginalPng Then
-                    WriteOne(result, selection, Path.Combine(root, IconNames.PngFileName(selection.Name)), overwrite,
+                    PngExporter.ExportFile(result, selection, Path.Combine(root, IconNames.PngFileName(selection.Name)), overwrite,
                              Sub(output)
                                  Using padded = Fit(piece, piece.Width + options.Padding * 2, piece.Height + options.Padding * 2, options)
                                      padded.Save(output, ImageFormat.Png)
@@ -59,7 +59,7 @@ Public NotInheritable Class IconExporter
                 End If
                 For Each size In options.Sizes
                     Dim sizeRoot = Path.Combine(root, SizeFolder(size))
-                    WriteOne(result, selection, Path.Combine(sizeRoot, IconNames.PngFileName(selection.Name)), overwrite,
+                    PngExporter.ExportFile(result, selection, Path.Combine(sizeRoot, IconNames.PngFileName(selection.Name)), overwrite,
                              Sub(output)
                                  Using square = Fit(piece, size, size, options)
                                      square.Save(output, ImageFormat.Png)
@@ -67,28 +67,12 @@ Public NotInheritable Class IconExporter
                              End Sub)
                 Next
                 If options.Ico Then
-                    WriteOne(result, selection, Path.Combine(root, selection.Name & ".ico"), overwrite, Sub(output) WriteIco(output, piece, options))
+                    PngExporter.ExportFile(result, selection, Path.Combine(root, selection.Name & ".ico"), overwrite, Sub(output) WriteIco(output, piece, options))
                 End If
             End Using
         Next
         Return result
     End Function
-
-    Private Shared Sub WriteOne(result As ExportResult, selection As IconSelection, target As String, overwrite As Boolean, write As Action(Of Stream))
-        If Not overwrite AndAlso File.Exists(target) Then
-            result.Skipped += 1
-            Return
-        End If
-        Try
-            Directory.CreateDirectory(Path.GetDirectoryName(target))
-            PngExporter.SaveFile(target, overwrite, write)
-            result.Written += 1
-        Catch ex As Exception When TypeOf ex Is IOException OrElse
-                                   TypeOf ex Is UnauthorizedAccessException OrElse
-                                   TypeOf ex Is Runtime.InteropServices.ExternalException
-            result.Errors.Add(selection.Name & ": " & ex.Message)
-        End Try
-    End Sub
 
     ''' <summary>The selection's crop, trimmed to its non-transparent pixels when asked.</summary>
     Private Shared Function Prepare(image As Bitmap, bounds As Rectangle, trim As Boolean) As Bitmap

@@ -57,25 +57,36 @@ Public NotInheritable Class PngExporter
         Dim result As New ExportResult()
         For Each sel In list
             Dim target As String = Path.Combine(root, IconNames.PngFileName(sel.Name))
-            If Not overwrite AndAlso File.Exists(target) Then
-                result.Skipped += 1
-                Continue For
-            End If
-            Try
-                Using piece As Bitmap = Crop(image, sel.Bounds)
-                    SavePng(piece, target, overwrite)
-                End Using
-                result.Written += 1
-            Catch ex As IOException
-                result.Errors.Add(sel.Name & ": " & ex.Message)
-            Catch ex As UnauthorizedAccessException
-                result.Errors.Add(sel.Name & ": " & ex.Message)
-            Catch ex As System.Runtime.InteropServices.ExternalException
-                result.Errors.Add(sel.Name & ": " & ex.Message)
-            End Try
+            ExportFile(result, sel, target, overwrite,
+                       Sub(output)
+                           Using piece As Bitmap = Crop(image, sel.Bounds)
+                               piece.Save(output, ImageFormat.Png)
+                           End Using
+                       End Sub)
         Next
         Return result
     End Function
+
+    ' Writes one file of a batch and counts it: an existing target is skipped unless overwrite is
+    ' set, and a failed write is recorded as "<name>: <message>" so the batch goes on. A missing
+    ' folder for the target is created.
+    Friend Shared Sub ExportFile(result As ExportResult, sel As IconSelection, target As String, overwrite As Boolean, write As Action(Of Stream))
+        If Not overwrite AndAlso File.Exists(target) Then
+            result.Skipped += 1
+            Return
+        End If
+        Try
+            Directory.CreateDirectory(Path.GetDirectoryName(target))
+            SaveFile(target, overwrite, write)
+            result.Written += 1
+        Catch ex As IOException
+            result.Errors.Add(sel.Name & ": " & ex.Message)
+        Catch ex As UnauthorizedAccessException
+            result.Errors.Add(sel.Name & ": " & ex.Message)
+        Catch ex As System.Runtime.InteropServices.ExternalException
+            result.Errors.Add(sel.Name & ": " & ex.Message)
+        End Try
+    End Sub
 
     ' The preflight of a batch export, before anything is written: targets gives every path that
     ' one selection would write.
