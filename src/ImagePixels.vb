@@ -22,14 +22,16 @@ Public NotInheritable Class ImagePixels
             Dim from As BitmapData = Nothing
             Dim into As BitmapData = Nothing
             Try
-                from = source.LockBits(rect, ImageLockMode.ReadOnly, PixelFormat.Format32bppArgb)
+                from = source.LockBits(New Rectangle(0, 0, source.Width, source.Height),
+                                       ImageLockMode.ReadOnly, PixelFormat.Format32bppArgb)
                 into = result.LockBits(New Rectangle(0, 0, result.Width, result.Height),
                                      ImageLockMode.WriteOnly, PixelFormat.Format32bppArgb)
                 ' Copies one row at a time, because a stride can include padding beyond width × 4
                 ' bytes.
                 Dim buffer = New Byte(rect.Width * 4 - 1) {}
                 For y = 0 To rect.Height - 1
-                    Marshal.Copy(IntPtr.Add(from.Scan0, y * from.Stride), buffer, 0, buffer.Length)
+                    Marshal.Copy(IntPtr.Add(from.Scan0, (rect.Y + y) * from.Stride + rect.X * 4),
+                                 buffer, 0, buffer.Length)
                     Marshal.Copy(buffer, 0, IntPtr.Add(into.Scan0, y * into.Stride), buffer.Length)
                 Next
             Finally

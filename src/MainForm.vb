@@ -299,7 +299,7 @@ Public Class MainForm
         zoomInfo.ForeColor = ThemeColors.Accent
         side.Controls.Add(zoomInfo, 0, 7)
         side.Controls.Add(New Label() With {.Text = "Drag: draw / move • Corners: resize" & vbCrLf &
-                                                   "Shift+drag: draw over an icon" & vbCrLf &
+                                                   "Ctrl+drag: draw over an icon" & vbCrLf &
                                                    "Right drag: pan • Wheel: zoom",
                                            .Dock = DockStyle.Fill, .Font = New Font("Segoe UI", 8.0!),
                                            .ForeColor = ThemeColors.TextSecondary}, 0, 8)

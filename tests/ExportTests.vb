@@ -25,6 +25,9 @@ Public Class ExportTests
                 PngExporter.SavePng(crop, target, True)
                 Assert.Throws(Of IOException)(Sub() PngExporter.SavePng(crop, target, False))
             End Using
+            Using unchanged = canvas.CopySheet()
+                Assert.Equal(Color.White.ToArgb(), unchanged.GetPixel(5, 5).ToArgb())
+            End Using
         End Using
         Assert.Equal(New Size(20, 30), Read(target).Size)
         Assert.Equal({"sheet.png", "Sword.png"}, Directory.GetFiles(folder).Select(AddressOf Path.GetFileName).OrderBy(Function(name) name))

@@ -20,7 +20,7 @@ Public Module StandInPowerShell
             Console.Error.WriteLine($"Cannot find path '{imagePath}' because it does not exist.")
             Return 1
         End If
-        Dim tesseract As New ProcessStartInfo("tesseract", $"""{imagePath}"" stdout tsv") With {
+        Dim tesseract As New ProcessStartInfo("tesseract", $"""{imagePath}"" stdout --psm 11 tsv") With {
             .UseShellExecute = False,
             .RedirectStandardOutput = True,
             .RedirectStandardError = True
