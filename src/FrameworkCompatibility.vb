@@ -141,11 +141,19 @@ Public Module FrameworkCompatibility
         End If
     End Sub
 
-    ''' <summary>Control.DeviceDpi, read from the control's own graphics as Mono reports it.</summary>
+    Private screenDpiValue As Integer
+
+    ''' <summary>
+    ''' Control.DeviceDpi: the system DPI, read once from the first control's graphics as Mono
+    ''' reports it, since the program is not per-monitor aware. Painting asks for it often.
+    ''' </summary>
     <Extension>
     Public Function ScreenDpi(control As Control) As Integer
-        Using graphics = control.CreateGraphics()
-            Return CInt(graphics.DpiX)
-        End Using
+        If screenDpiValue = 0 Then
+            Using graphics = control.CreateGraphics()
+                screenDpiValue = CInt(graphics.DpiX)
+            End Using
+        End If
+        Return screenDpiValue
     End Function
 End Module
