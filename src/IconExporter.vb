@@ -22,16 +22,24 @@ Public NotInheritable Class IconExporter
 
     Private Shared Function SelectionTargets(selection As IconSelection, root As String, options As IconExportOptions) As List(Of String)
         Dim paths As New List(Of String)
-        If options.OriginalPng Then paths.Add(Path.Combine(root, IconNames.PngFileName(selection.Name)))
+        If options.OriginalPng Then paths.Add(OriginalPath(root, selection))
         For Each size In options.Sizes
-            paths.Add(Path.Combine(root, SizeFolder(size), IconNames.PngFileName(selection.Name)))
+            paths.Add(SizedPath(root, selection, size))
         Next
-        If options.Ico Then paths.Add(Path.Combine(root, selection.Name & ".ico"))
+        If options.Ico Then paths.Add(IcoPath(root, selection))
         Return paths
     End Function
 
-    Private Shared Function SizeFolder(size As Integer) As String
-        Return $"{size}x{size}"
+    Private Shared Function OriginalPath(root As String, selection As IconSelection) As String
+        Return Path.Combine(root, IconNames.PngFileName(selection.Name))
+    End Function
+
+    Private Shared Function SizedPath(root As String, selection As IconSelection, size As Integer) As String
+        Return Path.Combine(root, $"{size}x{size}", IconNames.PngFileName(selection.Name))
+    End Function
+
+    Private Shared Function IcoPath(root As String, selection As IconSelection) As String
+        Return Path.Combine(root, selection.Name & ".ico")
     End Function
 
     ''' <summary>
@@ -50,24 +58,15 @@ Public NotInheritable Class IconExporter
         For Each selection In list
             Using piece = Prepare(image, selection.Bounds, options.Trim)
                 If options.OriginalPng Then
-                    PngExporter.ExportFile(result, selection, Path.Combine(root, IconNames.PngFileName(selection.Name)), overwrite,
-                             Sub(output)
-                                 Using padded = Fit(piece, piece.Width + options.Padding * 2, piece.Height + options.Padding * 2, options)
-                                     padded.Save(output, ImageFormat.Png)
-                                 End Using
-                             End Sub)
+                    PngExporter.ExportFile(result, selection, OriginalPath(root, selection), overwrite,
+                             Sub(output) SaveFitted(output, piece, piece.Width + options.Padding * 2, piece.Height + options.Padding * 2, options))
                 End If
                 For Each size In options.Sizes
-                    Dim sizeRoot = Path.Combine(root, SizeFolder(size))
-                    PngExporter.ExportFile(result, selection, Path.Combine(sizeRoot, IconNames.PngFileName(selection.Name)), overwrite,
-                             Sub(output)
-                                 Using square = Fit(piece, size, size, options)
-                                     square.Save(output, ImageFormat.Png)
-                                 End Using
-                             End Sub)
+                    PngExporter.ExportFile(result, selection, SizedPath(root, selection, size), overwrite,
+                             Sub(output) SaveFitted(output, piece, size, size, options))
                 Next
                 If options.Ico Then
-                    PngExporter.ExportFile(result, selection, Path.Combine(root, selection.Name & ".ico"), overwrite, Sub(output) WriteIco(output, piece, options))
+                    PngExporter.ExportFile(result, selection, IcoPath(root, selection), overwrite, Sub(output) WriteIco(output, piece, options))
                 End If
             End Using
         Next
@@ -141,14 +140,21 @@ Public NotInheritable Class IconExporter
         Return result
     End Function
 
+    ''' <summary>The piece fitted into width × height, written as a PNG.</summary>
+    Private Shared Sub SaveFitted(output As Stream, piece As Bitmap, width As Integer, height As Integer, options As IconExportOptions)
+        Using fitted = Fit(piece, width, height, options)
+            fitted.Save(output, ImageFormat.Png)
+        End Using
+    End Sub
+
     ''' <summary>
     ''' A Windows icon: a 6-byte header, a 16-byte directory entry per size, then each size as a
     ''' PNG image. A width or height of 256 is written as 0.
     ''' </summary>
     Private Shared Sub WriteIco(output As Stream, piece As Bitmap, options As IconExportOptions)
         Dim images = IcoSizes.Select(Function(size)
-                                         Using square = Fit(piece, size, size, options), memory As New MemoryStream()
-                                             square.Save(memory, ImageFormat.Png)
+                                         Using memory As New MemoryStream()
+                                             SaveFitted(memory, piece, size, size, options)
                                              Return memory.ToArray()
                                          End Using
                                      End Function).ToList()
