@@ -158,13 +158,7 @@ Public Class VelbedorAccountService
     Private Sub SaveSession()
         Directory.CreateDirectory(Path.GetDirectoryName(Path.GetFullPath(sessionPath)))
         Dim data = ProtectedData.Protect(JsonSerializer.SerializeToUtf8Bytes(session), Nothing, DataProtectionScope.CurrentUser)
-        Dim temp = sessionPath & "." & Guid.NewGuid().ToString("N") & ".tmp"
-        Try
-            File.WriteAllBytes(temp, data)
-            MoveFile(temp, sessionPath, True)
-        Finally
-            If File.Exists(temp) Then File.Delete(temp)
-        End Try
+        PngExporter.SaveFile(sessionPath, True, Sub(output) output.Write(data, 0, data.Length))
     End Sub
 
     ''' <summary>A missing, damaged or foreign session file means no account is connected.</summary>
