@@ -164,8 +164,12 @@ Public Class GridSelectionForm
         UseWaitCursor = True
 
         Try
-            ' Detection runs off the UI thread, so the window keeps painting while it works.
-            Dim regions = Await Task.Run(Function() IconDetector.Detect(source))
+            ' Detection runs off the UI thread on its own copy of the sheet, so the window keeps
+            ' painting the preview from the original while it works.
+            Dim regions As List(Of Rectangle)
+            Using copy As New Bitmap(source)
+                regions = Await Task.Run(Function() IconDetector.Detect(copy))
+            End Using
             Dim suggestion = GridSettings.Suggest(regions)
             If suggestion Is Nothing Then
                 MessageBox.Show(Me, "A regular grid could not be inferred. Set rows and columns manually using the preview.", "Grid suggestion", MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -177,7 +181,8 @@ Public Class GridSelectionForm
             inputs("Rows").Value = suggestion.Rows
             inputs("Columns").Value = suggestion.Columns
             RefreshGrid()
-            description.Text = $"Suggested {suggestion.Rows} rows × {suggestion.Columns} columns. Review margins, gaps, and label space before applying."
+            ' A suggestion that does not fit keeps RefreshGrid's reason in the description.
+            If boxes.Count > 0 Then description.Text = $"Suggested {suggestion.Rows} rows × {suggestion.Columns} columns. Review margins, gaps, and label space before applying."
         Catch ex As Exception When TypeOf ex Is ArgumentException OrElse TypeOf ex Is InvalidOperationException OrElse TypeOf ex Is ExternalException OrElse TypeOf ex Is OutOfMemoryException
             MessageBox.Show(Me, "Grid suggestion could not finish. " & ex.Message, "Grid selection")
         Finally

@@ -144,6 +144,13 @@ Public Class SheetCanvasTests
             Using blank = Sheet(50, 50)
                 Assert.Empty(IconDetector.Detect(blank))
             End Using
+            ' A frame around the whole sheet is dropped and does not set the size of an icon.
+            Using framed = Sheet(200, 200, New Rectangle(20, 20, 16, 16), New Rectangle(120, 20, 16, 16))
+                Using graphics = Drawing.Graphics.FromImage(framed), pen As New Pen(Color.Black, 2)
+                    graphics.DrawRectangle(pen, 4, 4, 191, 191)
+                End Using
+                Assert.Equal(2, IconDetector.Detect(framed).Count)
+            End Using
         End Using
     End Sub
 End Class
