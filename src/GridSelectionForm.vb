@@ -167,7 +167,7 @@ Public Class GridSelectionForm
             ' Detection runs off the UI thread on its own copy of the sheet, so the window keeps
             ' painting the preview from the original while it works.
             Dim regions As List(Of Rectangle)
-            Using copy As New Bitmap(source)
+            Using copy As Bitmap = ImagePixels.Copy(source)
                 regions = Await Task.Run(Function() IconDetector.Detect(copy))
             End Using
             Dim suggestion = GridSettings.Suggest(regions)
