@@ -67,27 +67,27 @@ Public NotInheritable Class IconDetector
             ' A transparent reference means every pixel with alpha of at least 24 counts as
             ' content, whatever its color.
             Dim backgroundTransparent = bytes(backgroundOffset + 3) < 16
-            Dim background(workingWidth * workingHeight - 1) As Boolean
-            For i = 0 To background.Length - 1
+            Dim content(workingWidth * workingHeight - 1) As Boolean
+            For i = 0 To content.Length - 1
                 Dim offset = i * 4
                 ' This is the largest gap over blue, green and red. The values are premultiplied,
                 ' so in partly transparent pixels they are scaled by alpha.
                 Dim channelDifference = Math.Max(Math.Abs(CInt(bytes(offset)) - CInt(bytes(backgroundOffset))), Math.Max(Math.Abs(CInt(bytes(offset + 1)) - CInt(bytes(backgroundOffset + 1))), Math.Abs(CInt(bytes(offset + 2)) - CInt(bytes(backgroundOffset + 2)))))
-                ' True marks content, not background. Pixels with alpha below 24 never count.
-                background(i) = bytes(offset + 3) >= 24 AndAlso (backgroundTransparent OrElse channelDifference > 32)
+                ' Pixels with alpha below 24 never count as content.
+                content(i) = bytes(offset + 3) >= 24 AndAlso (backgroundTransparent OrElse channelDifference > 32)
             Next
 
-            ' Reused as the flood-fill queue for every region. A pixel's flag is cleared when it
+            ' One flood-fill queue serves every region. A pixel's content flag is cleared when it
             ' is queued, so it is queued at most once and the array is always large enough.
-            Dim visited(workingWidth * workingHeight - 1) As Integer
+            Dim queue(workingWidth * workingHeight - 1) As Integer
             Dim boxes As New List(Of Rectangle)()
-            For index = 0 To background.Length - 1
-                If Not background(index) Then Continue For
+            For index = 0 To content.Length - 1
+                If Not content(index) Then Continue For
 
                 Dim queueStart = 0
                 Dim queueEnd = 1
-                visited(0) = index
-                background(index) = False
+                queue(0) = index
+                content(index) = False
 
                 Dim minimumX = index Mod workingWidth
                 Dim maximumX = minimumX
@@ -95,7 +95,7 @@ Public NotInheritable Class IconDetector
                 Dim maximumY = minimumY
 
                 While queueStart < queueEnd
-                    Dim current = visited(queueStart)
+                    Dim current = queue(queueStart)
                     queueStart += 1
 
                     Dim currentX = current Mod workingWidth
@@ -113,9 +113,9 @@ Public NotInheritable Class IconDetector
                             Dim nextY = currentY + deltaY
                             If nextX < 0 OrElse nextX >= workingWidth OrElse nextY < 0 OrElse nextY >= workingHeight Then Continue For
                             Dim nextIndex = nextY * workingWidth + nextX
-                            If Not background(nextIndex) Then Continue For
-                            background(nextIndex) = False
-                            visited(queueEnd) = nextIndex
+                            If Not content(nextIndex) Then Continue For
+                            content(nextIndex) = False
+                            queue(queueEnd) = nextIndex
                             queueEnd += 1
                         Next
                     Next
@@ -134,11 +134,11 @@ Public NotInheritable Class IconDetector
             ' Drops only boxes that cover at least 95 percent of both working dimensions, such as
             ' a sheet border.
             Dim candidates = boxes.Where(Function(box) box.Width < workingWidth * 0.95R OrElse box.Height < workingHeight * 0.95R).ToList()
-            Dim sourceScale = candidates.Select(Function(box) Math.Min(box.Width, box.Height)).DefaultIfEmpty(0).Max()
+            Dim largestSide = candidates.Select(Function(box) Math.Min(box.Width, box.Height)).DefaultIfEmpty(0).Max()
             ' Both thresholds follow the shorter side of the largest box that is kept, so a
             ' dropped border sets neither. A side of 100 gives minimumSize 18 and mergeGap 8.
-            Dim minimumSize = Math.Max(6.0R, sourceScale * 0.18R)
-            Dim mergeGap = Math.Max(2, CInt(Math.Round(sourceScale * 0.08R)))
+            Dim minimumSize = Math.Max(6.0R, largestSide * 0.18R)
+            Dim mergeGap = Math.Max(2, CInt(Math.Round(largestSide * 0.08R)))
             ' Caps the pairwise loop below, which grows with the square of the candidate count.
             If candidates.Count > 4000 Then Throw New InvalidOperationException("Too many small regions were found. Try a cleaner sheet or manual selections.")
             Dim parents(candidates.Count - 1) As Integer
