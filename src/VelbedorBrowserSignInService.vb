@@ -22,11 +22,11 @@ Public NotInheritable Class VelbedorBrowserSignInService
     End Property
     Private Const ClientId As String = "tallevik"
     Public Shared Async Function SignInAsync(cancellationToken As Threading.CancellationToken) As Task(Of VelbedorAccountSession)
-        ' `state` is sent as the code_verifier in ExchangeCodeAsync, and `challenge` is its S256
-        ' hash, so the two must come from the same string. 32 random bytes give a 43-character
-        ' Base64Url value.
-        Dim state = Base64Url(RandomBytes(32))
-        Dim challenge = Base64Url(SHA256.Create().ComputeHash(Encoding.ASCII.GetBytes(state)))
+        ' `verifier` is sent as the code_verifier in ExchangeCodeAsync, and `challenge` is its
+        ' S256 hash, so the two must come from the same string. 32 random bytes give a
+        ' 43-character Base64Url value.
+        Dim verifier = Base64Url(RandomBytes(32))
+        Dim challenge = Base64Url(SHA256.Create().ComputeHash(Encoding.ASCII.GetBytes(verifier)))
         ' `authState` is separate from the verifier, so the value that travels in the browser URL
         ' never reveals the verifier.
         Dim authState = Base64Url(RandomBytes(32))
@@ -47,7 +47,7 @@ Public NotInheritable Class VelbedorBrowserSignInService
                 ' Stopping here means no further callbacks are accepted during the exchange. The
                 ' Finally block also stops the listener on failure and cancellation.
                 listener.Stop()
-                Return Await ExchangeCodeAsync(code, state, redirectUri, timeout.Token)
+                Return Await ExchangeCodeAsync(code, verifier, redirectUri, timeout.Token)
             Finally
                 listener.Stop()
             End Try
@@ -188,10 +188,10 @@ Public NotInheritable Class VelbedorBrowserSignInService
             Dim read = Await stream.ReadAsync(buffer, 0, buffer.Length, cancellationToken)
             If read = 0 Then Return Nothing
             received.Append(Encoding.ASCII.GetString(buffer, 0, read))
-            Dim end_ = received.ToString().IndexOf(vbCrLf & vbCrLf, StringComparison.Ordinal)
-            If end_ >= 0 Then
-                If end_ > 8192 Then Return Nothing
-                Return received.ToString(0, end_)
+            Dim headerEnd = received.ToString().IndexOf(vbCrLf & vbCrLf, StringComparison.Ordinal)
+            If headerEnd >= 0 Then
+                If headerEnd > 8192 Then Return Nothing
+                Return received.ToString(0, headerEnd)
             End If
         Loop While received.Length <= 8192
 
