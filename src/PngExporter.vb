@@ -103,7 +103,7 @@ Public NotInheritable Class PngExporter
         Dim planned As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         ' Full paths on both sides let relative and absolute forms of the same file match; null or
         ' empty entries are ignored.
-        Dim namespaceProtected As New HashSet(Of String)(
+        Dim protectedFullPaths As New HashSet(Of String)(
             (If(protectedPaths, Enumerable.Empty(Of String)())).Where(Function(path) Not String.IsNullOrEmpty(path)).Select(AddressOf Path.GetFullPath),
             StringComparer.OrdinalIgnoreCase)
         For Each sel In list
@@ -117,7 +117,7 @@ Public NotInheritable Class PngExporter
             If sel.Bounds.Width < 1 OrElse sel.Bounds.Height < 1 OrElse Not New Rectangle(0, 0, image.Width, image.Height).Contains(sel.Bounds) Then
                 Throw New ArgumentException("A selection is outside the source image.")
             End If
-            If targets(sel).Any(AddressOf namespaceProtected.Contains) Then
+            If targets(sel).Any(AddressOf protectedFullPaths.Contains) Then
                 Throw New ArgumentException("An export filename matches the source image or project. Rename that selection first.")
             End If
         Next

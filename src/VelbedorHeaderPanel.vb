@@ -60,7 +60,7 @@ Public Class VelbedorHeaderPanel
     If artwork IsNot Nothing Then
       ' This crop is x 44.5%–83.5% and y 18%–80% of the source. For a 1000×500 image it is 445,
       ' 90, 390×310.
-      Dim bottomSource As New RectangleF(
+      Dim artworkCrop As New RectangleF(
                 artwork.Width * 0.445F,
                 artwork.Height * 0.18F,
                 artwork.Width * 0.39F,
@@ -69,7 +69,7 @@ Public Class VelbedorHeaderPanel
       ' width keeps the crop's aspect ratio. For a 100 px panel it is 115 px tall, starting at y =
       ' -7.5.
       Dim destinationHeight As Single = Height * 1.15F
-      Dim destinationWidth As Single = destinationHeight * bottomSource.Width / bottomSource.Height
+      Dim destinationWidth As Single = destinationHeight * artworkCrop.Width / artworkCrop.Height
       ' The artwork's right edge sits 155 px (scaled) from the panel's right edge. That is the
       ' same strip kept free for the version text.
       Dim destinationBounds As New RectangleF(
@@ -84,7 +84,7 @@ Public Class VelbedorHeaderPanel
         e.Graphics.DrawImage(
                     artwork,
                     Rectangle.Round(destinationBounds),
-                    bottomSource.X, bottomSource.Y, bottomSource.Width, bottomSource.Height,
+                    artworkCrop.X, artworkCrop.Y, artworkCrop.Width, artworkCrop.Height,
                 GraphicsUnit.Pixel, attributes)
       End Using
 
