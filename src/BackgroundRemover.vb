@@ -318,7 +318,7 @@ Public NotInheritable Class BackgroundRemover
                 ' Own difference 60 against a neighbourhood maximum of 200 gives coverage 0.3, so
                 ' alpha becomes 255 * 0.3, rounded to 76. At 0.98 or more, the pixel is left
                 ' alone.
-                Dim coverage = Clamp(CDbl(Difference(source, index, background)) / CDbl(maxDifference), 0.15, 1.0)
+                Dim coverage = Clamp(Difference(source, index, background) / maxDifference, 0.15, 1.0)
                 If coverage >= 0.98 Then
                     Continue For
                 End If

@@ -219,7 +219,7 @@ Friend Class GridSheetPreview
 
         ' Scales the sheet to fit while keeping its aspect ratio. A 2000 × 1000 sheet in a 500 ×
         ' 500 control gives a factor of 0.25, drawn 500 × 250 at y = 125.
-        Dim factor As Double = Math.Min(CDbl(ClientSize.Width) / source.Width, CDbl(ClientSize.Height) / source.Height)
+        Dim factor As Double = Math.Min(ClientSize.Width / source.Width, ClientSize.Height / source.Height)
         Dim x As Single = CSng((ClientSize.Width - source.Width * factor) / 2.0)
         Dim y As Single = CSng((ClientSize.Height - source.Height * factor) / 2.0)
         e.Graphics.DrawImage(source, x, y, CSng(source.Width * factor), CSng(source.Height * factor))

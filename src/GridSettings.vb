@@ -28,7 +28,7 @@ Public Class GridSettings
 
     Public Function Rectangles(imageSize As Size) As List(Of Rectangle)
         ' The product is taken as Long, so large counts cannot overflow before the 500 cap.
-        If Rows < 1 OrElse Columns < 1 OrElse CLng(Rows) * CLng(Columns) > 500 Then
+        If Rows < 1 OrElse Columns < 1 OrElse CLng(Rows) * Columns > 500 Then
             Throw New ArgumentException("Choose between 1 and 500 grid cells.")
         End If
 

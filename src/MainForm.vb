@@ -847,8 +847,7 @@ Public Class MainForm
 
     Private Async Sub ReadLabels(sender As Object, e As EventArgs)
         If Not RequireSupporter(IconFeature.LabelNaming, "OCR-assisted naming") OrElse Not CommitPendingName() OrElse canvas.Selections.Count = 0 Then Return
-        Dim sheet As Bitmap = canvas.CopySheet()
-        Using sheet
+        Using sheet As Bitmap = canvas.CopySheet()
             Enabled = False
             UseWaitCursor = True
             status.Text = "Reading labels on this PC…"

@@ -146,7 +146,7 @@ Public NotInheritable Class ExtractorProject
         Dim height = BinaryPrimitives.ReadUInt32BigEndian(data.AsSpan(20, 4))
         If width = 0UI OrElse height = 0UI OrElse CULng(width) * height > 25000000 Then Throw New InvalidDataException("Project image dimensions are invalid or too large.")
         Using source = New IO.MemoryStream(data), image = New Bitmap(source)
-            Return ImagePixels.Copy(image, Nothing)
+            Return ImagePixels.Copy(image)
         End Using
     End Function
 

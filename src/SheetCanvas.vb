@@ -400,8 +400,8 @@ Public Class SheetCanvas
         ' Fit never enlarges past 100%. For example, a 2000x1000 sheet in an 800x600 area gets
         ' min(0.4, 0.6) = 0.4.
         viewScale = CSng(Math.Min(1,
-            Math.Min(ClientSize.Width / CDbl(sheet.Width),
-                     ClientSize.Height / CDbl(sheet.Height))))
+            Math.Min(ClientSize.Width / sheet.Width,
+                     ClientSize.Height / sheet.Height)))
         CenterImage()
     End Sub
 
