@@ -134,11 +134,11 @@ Public NotInheritable Class IconDetector
             ' Drops only boxes that cover at least 95 percent of both working dimensions, such as
             ' a sheet border.
             Dim candidates = boxes.Where(Function(box) box.Width < workingWidth * 0.95R OrElse box.Height < workingHeight * 0.95R).ToList()
-            Dim largestSide = candidates.Select(Function(box) Math.Min(box.Width, box.Height)).DefaultIfEmpty(0).Max()
-            ' Both thresholds follow the shorter side of the largest box that is kept, so a
+            Dim largestShortSide = candidates.Select(Function(box) Math.Min(box.Width, box.Height)).DefaultIfEmpty(0).Max()
+            ' Both thresholds follow the largest shorter side among the boxes that are kept, so a
             ' dropped border sets neither. A side of 100 gives minimumSize 18 and mergeGap 8.
-            Dim minimumSize = Math.Max(6.0R, largestSide * 0.18R)
-            Dim mergeGap = Math.Max(2, CInt(Math.Round(largestSide * 0.08R)))
+            Dim minimumSize = Math.Max(6.0R, largestShortSide * 0.18R)
+            Dim mergeGap = Math.Max(2, CInt(Math.Round(largestShortSide * 0.08R)))
             ' Caps the pairwise loop below, which grows with the square of the candidate count.
             If candidates.Count > 4000 Then Throw New InvalidOperationException("Too many small regions were found. Try a cleaner sheet or manual selections.")
             Dim parents(candidates.Count - 1) As Integer
